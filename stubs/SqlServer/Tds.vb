@@ -120,31 +120,27 @@ Public Class Sesion
         Next
         If catalogo = "" Then catalogo = "master"
         Try
-            Dim cs As New NpgsqlConnectionStringBuilder With {.Host = Ajustes("pghost"), .Port = CInt(Ajustes("pgport")),
+            Dim cs As New NpgsqlConnectionStringBuilder With {.Host = Ajustes("pghost"), .Port = CInt(Ajustes("pgport")), .Pooling = False,
                 .Database = Ajustes("pgdatabase"), .Username = usuario, .Password = Encoding.Unicode.GetString(clave)}
             pg = New NpgsqlConnection(cs.ConnectionString)
             pg.Open()
+            esquema = catalogo.ToLowerInvariant()
+            Using c As New NpgsqlCommand("SELECT 1 FROM pg_namespace WHERE nspname = $1", pg)
+                c.Parameters.Add(New NpgsqlParameter With {.Value = esquema})
+                If c.ExecuteScalar() Is Nothing Then Throw New ErrorSql(4060, "Cannot open database """ & catalogo & """ requested by the login. The login failed.")
+            End Using
+            Preparar()
         Catch ex As Exception
-            Dim pe = TryCast(ex, PostgresException)
+            Dim pe = TryCast(ex, PostgresException), es = TypeOf ex Is ErrorSql
             Console.Error.WriteLine("login " & usuario & ": " & ex.Message)
             If pe IsNot Nothing AndAlso pe.SqlState.StartsWith("28") Then
                 Err(18456, 14, "Login failed for user '" & usuario & "'.")
             Else
-                Err(If(pe IsNot Nothing AndAlso pe.SqlState = "3D000", 4060, 50000), 14, ex.Message)
+                Err(If(es, 4060, If(pe IsNot Nothing AndAlso pe.SqlState = "3D000", 4060, 50000)), If(es, 11, 14), ex.Message)
             End If
             Done(&HFD, 2, 0, 0)
             Return False
         End Try
-        esquema = catalogo.ToLowerInvariant()
-        Using c As New NpgsqlCommand("SELECT 1 FROM pg_namespace WHERE nspname = $1", pg)
-            c.Parameters.Add(New NpgsqlParameter With {.Value = esquema})
-            If c.ExecuteScalar() Is Nothing Then
-                Err(4060, 11, "Cannot open database """ & catalogo & """ requested by the login. The login failed.")
-                Done(&HFD, 2, 0, 0)
-                Return False
-            End If
-        End Using
-        Preparar()
         EnvChange(1, catalogo, "master")
         w.Write(New Byte() {&HE3, 8, 0, 7, 5})
         w.Write(Colacion)
