@@ -4,7 +4,7 @@
 # de ejemplo (cada prueba crea los suyos).
 set -euo pipefail
 raiz=$(cd "$(dirname "$0")/.." && pwd)
-pg() { su postgres -c "psql -qtA -v ON_ERROR_STOP=1 $*"; }
+pg() { su postgres -c "psql -qtA -v ON_ERROR_STOP=1 -c 'set client_min_messages=warning' $*"; }
 
 [ -n "$(pg_lsclusters -h 2>/dev/null)" ] || pg_createcluster 15 main >/dev/null
 pg_lsclusters -h | grep -q online || pg_ctlcluster 15 main start
