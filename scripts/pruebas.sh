@@ -2,6 +2,7 @@
 # Compila todo y corre las pruebas (xunit bajo Mono, con Xvfb) contra una base recién cargada desde db/.
 set -euo pipefail
 raiz=$(cd "$(dirname "$0")/.." && pwd)
+export MSBUILDDISABLENODEREUSE=1 DOTNET_CLI_USE_MSBUILD_SERVER=0 UseSharedCompilation=false
 dotnet build "$raiz/AddonCalidad.slnx" -c Release -v q -nologo
 bash "$raiz/scripts/servicios.sh" --pruebas
 runner=$(find ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48 -name xunit.console.exe | head -1)

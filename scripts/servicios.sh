@@ -4,6 +4,7 @@
 # de ejemplo (cada prueba crea los suyos).
 set -euo pipefail
 raiz=$(cd "$(dirname "$0")/.." && pwd)
+export MSBUILDDISABLENODEREUSE=1 DOTNET_CLI_USE_MSBUILD_SERVER=0 UseSharedCompilation=false
 pg() { su postgres -c "psql -qtA -v ON_ERROR_STOP=1 -c 'set client_min_messages=warning' $*"; }
 
 [ -n "$(pg_lsclusters -h 2>/dev/null)" ] || pg_createcluster 15 main >/dev/null
@@ -20,6 +21,6 @@ fi
 
 if ! (exec 3<>/dev/tcp/127.0.0.1/1433) 2>/dev/null; then
   dotnet build "$raiz/stubs/SqlServer" -c Release -v q -nologo >/dev/null
-  (cd "$raiz/stubs/SqlServer" && nohup dotnet bin/Release/net10.0/SqlServer.dll >/tmp/sqlserver-standin.log 2>&1 &)
+  (cd "$raiz/stubs/SqlServer" && nohup dotnet bin/Release/net10.0/SqlServer.dll </dev/null >/tmp/sqlserver-standin.log 2>&1 &) >/dev/null 2>&1
   for _ in $(seq 50); do (exec 3<>/dev/tcp/127.0.0.1/1433) 2>/dev/null && break; sleep 0.2; done
 fi
