@@ -603,10 +603,10 @@ Public Class ClsParametrosCon
                 If bCampo Then Me._honctaliquido = dr("honctaliquido")
 
                 ret = True
-                dr.Close()
-                _bd.CerrarBD()
                 _isondatabase = True
             End If
+            dr.Close()
+            _bd.CerrarBD()
         End If
         Return ret
     End Function
