@@ -107,7 +107,7 @@ Public Class ClsEncabezadoTests
         Assert.False(e.EstadoKit("34", "5101"))
 
         Assert.True(e.PrimerDoc())
-        Assert.Equal(1L, Sql("SELECT count(*) FROM venencabezado WHERE coddoc = @p0 AND numinv = @p1 AND codsii = @p2", CInt(e.coddoc), CInt(e.numinv), CInt(e.codsii)))
+        Assert.Equal(1L, Sql("SELECT count(*) FROM venencabezado WHERE coddoc = @p0 AND numinv = @p1 AND coalesce(codsii, 0) = @p2", CInt(e.coddoc), CInt(e.numinv), CInt(e.codsii)))
     End Sub
 
     ''' <summary>Una cabecera nueva con lo que Grabar exige (referencias y montos en 0).</summary>
@@ -385,7 +385,7 @@ Public Class ClsEncabezadoTests
 
     <Fact>
     Sub Ds_Plantilla_reune_documento_lineas_cliente_y_ultimo_certificado()
-        Sql("INSERT INTO registro (rut, dv, razonsocial) SELECT @p0, '5', 'Empresa de Calidad' WHERE NOT EXISTS (SELECT 1 FROM registro WHERE rut = @p0)", CInt(rutempresa))
+        Sql("DELETE FROM registro WHERE rut = @p0 INSERT INTO registro (rut, dv, razonsocial) VALUES (@p0, '5', 'Empresa de Calidad')", CInt(rutempresa))
         Sql("INSERT INTO conctacte (rutcte, nomcte) VALUES (5801001, 'Cliente Plantilla')")
         Doc(10, 5801, 1, "codsii", 33, "rutcte", 5801001, "total", 5801)
         Doc(10, 5801, 2, "codsii", 33, "rutcte", 5801001, "total", 5802)

@@ -3,12 +3,9 @@
 ''' contesta los cuadros de mensaje y maneja las pantallas.
 ''' </summary>
 Module Comun
-    Private _listo As Boolean
-
     ''' <summary>Deja las variables globales como las deja el arranque (Inicio.Cargar_Configuracion).</summary>
     Sub Preparar()
-        If Not _listo Then _listo = Cargar_Configuracion()
-        Assert.True(_listo, "sin conexión: " & mensaje_error)
+        Assert.True(Cargar_Configuracion(), "sin conexión: " & mensaje_error)
         msg_error_bd = False
     End Sub
 
