@@ -1,7 +1,7 @@
 #!/usr/bin/env bash
 # Levanta lo que el add-on necesita en esta máquina: PostgreSQL con la base del add-on (db/) y el stand-in de
-# SQL Server (stubs/SqlServer) en 127.0.0.1:1433. Con --pruebas, la base se vuelve a crear desde db/ sin los datos
-# de ejemplo (cada prueba crea los suyos).
+# SQL Server (stubs/SqlServer) en 127.0.0.1:1433. Con --nueva, la base se vuelve a crear desde db/; con --pruebas,
+# igual pero sin los datos de ejemplo (cada prueba crea los suyos).
 set -euo pipefail
 raiz=$(cd "$(dirname "$0")/.." && pwd)
 export MSBUILDDISABLENODEREUSE=1 DOTNET_CLI_USE_MSBUILD_SERVER=0 UseSharedCompilation=false
@@ -11,7 +11,7 @@ pg() { su postgres -c "psql -qtA -v ON_ERROR_STOP=1 -c 'set client_min_messages=
 pg_lsclusters -h | grep -q online || pg_ctlcluster 15 main start
 [ "$(pg "-c \"select 1 from pg_roles where rolname='addon'\"")" = 1 ] || pg "-c \"create role addon login password 'addon'\""
 pg "-c 'grant pg_read_server_files, pg_write_server_files to addon'"
-if [ "${1:-}" = --pruebas ]; then pg "-c 'drop database if exists addon with (force)'"; fi
+if [ "${1:-}" = --pruebas ] || [ "${1:-}" = --nueva ]; then pg "-c 'drop database if exists addon with (force)'"; fi
 if [ "$(pg "-c \"select 1 from pg_database where datname='addon'\"")" != 1 ]; then
   pg "-c 'create database addon owner addon'"
   for f in "$raiz"/db/*.sql; do
