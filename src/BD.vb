@@ -66,11 +66,12 @@ Public Class BD
         End Try
     End Function
 
-    Public Function obtenerDatos(ByVal sql) As SqlDataReader
+    Public Function obtenerDatos(ByVal sql As Object, ByVal ParamArray parametros() As SqlParameter) As SqlDataReader
         Dim dt As SqlDataReader = Nothing
         Try
             If (conBD.State = ConnectionState.Closed) Then conBD.Open()
             Dim cmd As SqlCommand = New SqlCommand(sql, conBD)
+            cmd.Parameters.AddRange(parametros)
             dt = cmd.ExecuteReader
             cmd.Dispose()
         Catch ex As SqlException

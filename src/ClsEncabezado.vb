@@ -1724,15 +1724,16 @@ Public Class ClsEncabezado
         Dim mensajes As ArrayList
         Dim sql As String
         sql = "exec sp_VenExportacion_DoctosD "
-        sql &= "'" & hora & "'"
+        sql &= "@hora"
 
 
-        sql &= ", " & IIf(cual = 0, "'", "") & inicial & IIf(cual = 0, "'", "")
-        sql &= ", " & IIf(cual = 0, "'", "") & final & IIf(cual = 0, "'", "")
-        sql &= ", " & cual
-        sql &= ",'" & unidad_exportacion & "'"
-        sql &= ", '" & mi_Servidor & "'"
-        reader = _bd.obtenerDatos(sql)
+        sql &= ", @inicial"
+        sql &= ", @final"
+        sql &= ", @cual"
+        sql &= ", @unidad"
+        sql &= ", @servidor"
+        reader = _bd.obtenerDatos(sql, New SqlClient.SqlParameter("@hora", hora), New SqlClient.SqlParameter("@inicial", inicial), New SqlClient.SqlParameter("@final", final), New SqlClient.SqlParameter("@cual", cual), _
+                                 New SqlClient.SqlParameter("@unidad", unidad_exportacion), New SqlClient.SqlParameter("@servidor", mi_Servidor))
 
         mensajes = New ArrayList
 
@@ -1766,16 +1767,20 @@ Public Class ClsEncabezado
         Dim mensajes As ArrayList
         Dim sql As String
         sql = "exec sp_VenExportacion_DoctosE "
-        sql &= "'" & hora & "'"
+        sql &= "@hora"
 
-        sql &= ", " & IIf(cual = 0, "'", "") & inicial & IIf(cual = 0, "'", "")
-        sql &= ", " & IIf(cual = 0, "'", "") & final & IIf(cual = 0, "'", "")
-        sql &= ", " & cual
-        sql &= ",'" & unidad_exportacion & "'"
-        sql &= ", '" & mi_Servidor & "'"
-        reader = _bd.obtenerDatos(sql)
+        sql &= ", @inicial"
+        sql &= ", @final"
+        sql &= ", @cual"
+        sql &= ", @unidad"
+        sql &= ", @servidor"
+        reader = _bd.obtenerDatos(sql, New SqlClient.SqlParameter("@hora", hora), New SqlClient.SqlParameter("@inicial", inicial), New SqlClient.SqlParameter("@final", final), New SqlClient.SqlParameter("@cual", cual), _
+                                 New SqlClient.SqlParameter("@unidad", unidad_exportacion), New SqlClient.SqlParameter("@servidor", mi_Servidor))
 
         mensajes = New ArrayList
+        If IsNothing(reader) Then
+            Return False
+        End If
         While reader.Read
 
             If Not IsDBNull(reader("output")) Then
@@ -1801,12 +1806,15 @@ Public Class ClsEncabezado
         Dim mensajes As ArrayList
         Dim sql As String
         sql = "exec sp_VenImportacion_Doctos "
-        sql &= "'" & archivo & "'"
+        sql &= "@archivo"
         sql &= ", " & tipo
-        sql &= ",'" & unidad_importacion & "'"
-        sql &= ", '" & mi_Servidor & "'"
-        reader = _bd.obtenerDatos(sql)
+        sql &= ", @unidad"
+        sql &= ", @servidor"
+        reader = _bd.obtenerDatos(sql, New SqlClient.SqlParameter("@archivo", archivo), New SqlClient.SqlParameter("@unidad", unidad_importacion), New SqlClient.SqlParameter("@servidor", mi_Servidor))
         mensajes = New ArrayList
+        If IsNothing(reader) Then
+            Return False
+        End If
         While reader.Read
 
             If Not IsDBNull(reader("output")) Then
@@ -2109,7 +2117,7 @@ Public Class ClsEncabezado
 
         sql = "  SELECT numinv"
         sql &= "  FROM venencabezado "
-        sql &= "  WHERE(codsii = 50 Or codsii <> 52)"
+        sql &= "  WHERE(codsii = 50 Or codsii = 52)"
         sql &= " AND tip_con = 0" & codigodoc
         sql &= "  AND doc_con = 0" & _numinv.Trim
 
@@ -2124,8 +2132,8 @@ Public Class ClsEncabezado
                     Return True
                 End If
             End If
+            reader.Close()
         End If
-        reader.Close()
         Return False
     End Function
     Function Lista_DocumentoS(ByVal filtro As Dictionary(Of String, String)) As DataSet

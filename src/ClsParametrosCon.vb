@@ -63,6 +63,7 @@ Public Class ClsParametrosCon
     Dim _cred_proporcional As String
     Dim _bd As BD
     Dim _isondatabase As Boolean
+    Dim _periodoondatabase As Boolean
 
     Friend directorio3 As String
     'Nuevo campo para ver la casilla de verificacion de arrastre sin derecho a crédito
@@ -621,13 +622,12 @@ Public Class ClsParametrosCon
         Dim dr As SqlDataReader
         Dim dServ As Date
         Try
-            ' Style 105 formats the server date as dd-mm-yyyy text with no time part. CDate parses
-            ' that text under the client's culture, so the day and month are read in the client's
-            ' order, and a text it cannot parse lands in the Catch.
+            ' Style 105 formats the server date as dd-mm-yyyy text with no time part, parsed in
+            ' that exact order whatever the client's culture.
             strSQL = "SELECT     CONVERT(varchar, GETDATE(), 105) AS fecha_servidor"
             dr = _bd.obtenerDatos(strSQL)
             If dr.Read() Then
-                dServ = CDate(dr("fecha_servidor"))
+                dServ = Date.ParseExact(CStr(dr("fecha_servidor")), "dd-MM-yyyy", Globalization.CultureInfo.InvariantCulture)
             Else
                 ' This fallback uses the client clock, not the server's.
                 dServ = Now.Date ' momentaneo
@@ -637,6 +637,8 @@ Public Class ClsParametrosCon
         Catch ex As Exception
             ' Any exception, from the query or the parse, yields the client's date. The caller
             ' cannot tell which clock the value came from.
+            If dr IsNot Nothing Then dr.Close()
+            _bd.CerrarBD()
             dServ = Now.Date ' momentaneo
         End Try
         Return dServ
@@ -665,9 +667,8 @@ Public Class ClsParametrosCon
         Dim sSQL As String = ""
         Dim bGrabar As Boolean
 
-        ' This flag is shared with the period methods. Leer sets it from conParametros, but
-        ' Leer_Periodo and Grabar_Periodo overwrite it from ConPeriodos, so calling Leer_Periodo
-        ' between Leer and Grabar decides whether this builds an UPDATE or an INSERT.
+        ' Leer sets this flag from conParametros; the period methods keep their own flag for
+        ' ConPeriodos.
         If _isondatabase Then
             ' There is no WHERE clause, so every row of conParametros gets these values. Leer
             ' reads only the first row, which keeps the table acting as a single settings row.
@@ -713,10 +714,8 @@ Public Class ClsParametrosCon
             sSQL += "   ,honctaliquido = '" & TextoSQL(_honctaliquido) & "'"
         Else
 
-            ' The INSERT stores only the lengths, foliacion, periodo, mes, fechaFija and fecha.
-            ' Account defaults, honorarios and the cyv options stay at their column defaults until
-            ' a later Grabar. That later call runs as an UPDATE because a successful insert sets
-            ' the flag.
+            ' The INSERT stores the same fields as the UPDATE. A later Grabar runs as an UPDATE
+            ' because a successful insert sets the flag.
             sSQL += "   INSERT INTO conParametros"
             sSQL += "  (largo_cla"
             sSQL += "   ,largo_sub"
@@ -728,7 +727,11 @@ Public Class ClsParametrosCon
             sSQL += "   ,periodo"
             sSQL += "   ,mes"
             sSQL += "   ,fechaFija"
-            sSQL += "   ,fecha)"
+            sSQL += "   ,fecha"
+            sSQL += "   ,Afedefcompra, exedefcompra, ivadefcompra, adidefcompra, espdefcompra, retdefcompra, recdefcompra, totdefcompra"
+            sSQL += "   ,Afedefventa, exedefventa, ivadefventa, adidefventa, espdefventa, retdefventa, recdefventa, totdefventa"
+            sSQL += "   ,cyvconiva, ctacentralizacion, cred_proporcional, sinderechocreditocheck, cyvCentporDocumento"
+            sSQL += "   ,honctabruto, honctaretencion, honctaliquido)"
             sSQL += "     VALUES("
 
             sSQL += "          " & CStr(_largo_Cla)
@@ -741,12 +744,37 @@ Public Class ClsParametrosCon
             sSQL += "         ," & CStr(_periodo)
             sSQL += "         ," & CStr(_mes)
             sSQL += "         ," & CStr(_fechaFija)
-            sSQL += "         ,'" & TextoSQL(_fecha) & "')"
+            sSQL += "         ,'" & TextoSQL(_fecha) & "'"
+            sSQL += "         ,'" & TextoSQL(_afedefcompra) & "'"
+            sSQL += "         ,'" & TextoSQL(_exedefcompra) & "'"
+            sSQL += "         ,'" & TextoSQL(_ivadefcompra) & "'"
+            sSQL += "         ,'" & TextoSQL(_adidefcompra) & "'"
+            sSQL += "         ,'" & TextoSQL(_espdefcompra) & "'"
+            sSQL += "         ,'" & TextoSQL(_retdefcompra) & "'"
+            sSQL += "         ,'" & TextoSQL(_recdefcompra) & "'"
+            sSQL += "         ,'" & TextoSQL(_totDefcompra) & "'"
+            sSQL += "         ,'" & TextoSQL(_afedefventa) & "'"
+            sSQL += "         ,'" & TextoSQL(_exedefventa) & "'"
+            sSQL += "         ,'" & TextoSQL(_ivadefventa) & "'"
+            sSQL += "         ,'" & TextoSQL(_adidefventa) & "'"
+            sSQL += "         ,'" & TextoSQL(_espdefventa) & "'"
+            sSQL += "         ,'" & TextoSQL(_retdefventa) & "'"
+            sSQL += "         ,'" & TextoSQL(_recdefventa) & "'"
+            sSQL += "         ,'" & TextoSQL(_totDefventa) & "'"
+            sSQL += "         ,'" & TextoSQL(_cyvconiva) & "'"
+            sSQL += "         ,'" & TextoSQL(_ctacentralizacion) & "'"
+            sSQL += "         ,'" & TextoSQL(_cred_proporcional) & "'"
+            sSQL += "         ,'" & TextoSQL(_sinderechocreditocheck) & "'"
+            sSQL += "         ,'" & TextoSQL(_cyvCentporDocumento) & "'"
+            sSQL += "         ,'" & TextoSQL(_honctabruto) & "'"
+            sSQL += "         ,'" & TextoSQL(_honctaretencion) & "'"
+            sSQL += "         ,'" & TextoSQL(_honctaliquido) & "'"
+            sSQL += "         )"
 
         End If
         bGrabar = _bd.EjecutarSQL(sSQL, False, True)
-        ' A failed UPDATE also clears the flag, so the next call builds an INSERT instead.
-        _isondatabase = bGrabar
+        ' A failed statement leaves the flag as it was, so a failed UPDATE is retried as an UPDATE.
+        If bGrabar Then _isondatabase = True
         Return bGrabar
     End Function
     ''' <summary>
@@ -761,9 +789,8 @@ Public Class ClsParametrosCon
         ' compared as text.
         strSQL = " SELECT * FROM ConPeriodos WHERE año = '" & TextoSQL(_agno) & "'"
         dr = _bd.obtenerDatos(strSQL)
-        ' When the year has no row, the twelve month flags keep whatever they held before and the
-        ' flag goes False. A following Grabar_Periodo then inserts this year with those
-        ' carried-over values.
+        ' When the year has no row, the twelve month flags are cleared and the flag goes False. A
+        ' following Grabar_Periodo then inserts this year.
         If dr.Read Then
             bCampo = Not IsDBNull(dr("mes01"))
             ' CBool turns a bit column into True or False, and any nonzero number into True.
@@ -791,10 +818,12 @@ Public Class ClsParametrosCon
             bCampo = Not IsDBNull(dr("mes12"))
             If bCampo Then _mes12 = CBool(dr("mes12"))
 
-            _isondatabase = True
+            _periodoondatabase = True
             bRet = True
         Else
-            _isondatabase = False
+            _mes01 = False : _mes02 = False : _mes03 = False : _mes04 = False : _mes05 = False : _mes06 = False
+            _mes07 = False : _mes08 = False : _mes09 = False : _mes10 = False : _mes11 = False : _mes12 = False
+            _periodoondatabase = False
             bRet = False
         End If
         dr.Close()
@@ -808,7 +837,7 @@ Public Class ClsParametrosCon
 
         Dim sSQL As String
 
-        If _isondatabase Then
+        If _periodoondatabase Then
             sSQL = " UPDATE ConPeriodos "
             ' Each flag is written as a literal 1 or 0.
             sSQL += " SET    mes01 = " & IIf(_mes01 = True, "1", "0")
@@ -873,10 +902,10 @@ Public Class ClsParametrosCon
             sSQL += ",          '" & Now.ToShortDateString() & "'"
             sSQL += " )"
         End If
-        ' The result of EjecutarSQL is not read. The flag is set and True is returned in every
-        ' case, so the next call for this year builds an UPDATE.
-        _bd.EjecutarSQL(sSQL, False, True)
-        _isondatabase = True
+        ' A failed statement returns False and leaves the flag as it was. After a save, the next
+        ' call for this year builds an UPDATE.
+        If Not _bd.EjecutarSQL(sSQL, False, True) Then Return False
+        _periodoondatabase = True
         Return True
     End Function
 End Class

@@ -145,14 +145,15 @@ Public Class ClsPlandeCuentas
         End Set
     End Property
     ''' <summary>
-    ''' Backed by a plain Integer, so the getter never returns Nothing. An unset value reads as 0.
+    ''' Backed by a plain Integer, so the getter never returns Nothing. An unset value, or Nothing,
+    ''' reads as 0.
     ''' </summary>
     Public Overridable Property Naturaleza() As Integer?
         Get
             Return _naturaleza
         End Get
         Set(ByVal value As Integer?)
-            _naturaleza = value
+            _naturaleza = If(value, 0)
         End Set
     End Property
     Public Overridable Property Clase() As Integer?
@@ -160,7 +161,7 @@ Public Class ClsPlandeCuentas
             Return _clase
         End Get
         Set(ByVal value As Integer?)
-            _clase = value
+            _clase = If(value, 0)
         End Set
     End Property
     Public Overridable Property Subclase() As Integer?
@@ -168,7 +169,7 @@ Public Class ClsPlandeCuentas
             Return _subclase
         End Get
         Set(ByVal value As Integer?)
-            _subclase = value
+            _subclase = If(value, 0)
         End Set
     End Property
     Public Overridable Property Imputacion() As Integer?
@@ -176,7 +177,7 @@ Public Class ClsPlandeCuentas
             Return _imputacion
         End Get
         Set(ByVal value As Integer?)
-            _imputacion = value
+            _imputacion = If(value, 0)
         End Set
     End Property
     Public Overridable Property Loging() As String
@@ -229,8 +230,6 @@ Public Class ClsPlandeCuentas
         ' Only the first matching row is read.
         If oDataReader.Read Then
             ' A NULL column leaves the field at its previous value rather than clearing it.
-            ' marcaFlujo is not loaded here, so Grabar writes back whatever the property already
-            ' holds.
             If Not IsDBNull(oDataReader("descripcion")) Then
                 _descripcion = oDataReader("descripcion")
             End If
@@ -248,6 +247,9 @@ Public Class ClsPlandeCuentas
             End If
             If Not IsDBNull(oDataReader("marcaNegocio")) Then
                 _marcaNegocio = oDataReader("marcaNegocio")
+            End If
+            If Not IsDBNull(oDataReader("marcaFlujo")) Then
+                _marcaFlujo = oDataReader("marcaFlujo")
             End If
             If Not IsDBNull(oDataReader("tipoAnalisis")) Then
                 _tipoAnalisis = oDataReader("tipoAnalisis")
@@ -333,7 +335,7 @@ Public Class ClsPlandeCuentas
 
         Dim Sql As String
 
-        ' On UPDATE, loging and logmod are written as the literal 'admin', and fecing is left
+        ' On UPDATE, logmod comes from the Logmod property, and loging and fecing are left
         ' untouched. On INSERT, the Loging and Logmod properties are used and both dates come from
         ' the server's getdate(). The Fecing and Fecmod properties are never sent.
         If _isondatabase Then
@@ -356,8 +358,7 @@ Public Class ClsPlandeCuentas
             Sql += "  ,[Clase] = " & _clase
             Sql += "  ,[Subclase] = " & _subclase
             Sql += "  ,[Imputacion] = " & _imputacion
-            Sql += "  ,[loging] = '" & "admin" & "'"
-            Sql += "  ,[logmod] = '" & "admin" & "'"
+            Sql += "  ,[logmod] = '" & SqlTexto(_logmod) & "'"
             Sql += "  ,[fecmod] =" & "getdate()"
             Sql += "    WHERE cuenta = '" & SqlTexto(_cuenta) & "'"
             Sql += "    AND periodo= " & _periodo
@@ -407,13 +408,13 @@ Public Class ClsPlandeCuentas
             Sql += ")"
         End If
 
-        _bd.EjecutarSQL(Sql, False, True)
+        ' A failed statement returns False and leaves the flag as it was.
+        If Not _bd.EjecutarSQL(Sql, False, True) Then Return False
 
-        ' After any save, the object counts as stored, so a second Grabar_IFRS call issues an
+        ' After a save, the object counts as stored, so a second Grabar_IFRS call issues an
         ' UPDATE.
         _isondatabase = True
 
-        ' Always returns True. The result of EjecutarSQL is not passed on.
         Return True
     End Function
     ''' <summary>
@@ -442,8 +443,7 @@ Public Class ClsPlandeCuentas
             Sql += "  ,[Clase] = " & _clase
             Sql += "  ,[Subclase] = " & _subclase
             Sql += "  ,[Imputacion] = " & _imputacion
-            Sql += "  ,[loging] = '" & "admin" & "'"
-            Sql += "  ,[logmod] = '" & "admin" & "'"
+            Sql += "  ,[logmod] = '" & SqlTexto(_logmod) & "'"
             Sql += "  ,[fecmod] =" & "getdate()"
             Sql += "    WHERE cuenta = '" & SqlTexto(_cuenta) & "'"
             Sql += "    AND periodo= " & _periodo
@@ -495,11 +495,10 @@ Public Class ClsPlandeCuentas
             Sql += ")"
         End If
 
-        _bd.EjecutarSQL(Sql, False, True)
+        If Not _bd.EjecutarSQL(Sql, False, True) Then Return False
 
         _isondatabase = True
 
-        ' Always returns True, whatever EjecutarSQL reports.
         Return True
 
     End Function
@@ -529,7 +528,7 @@ Public Class ClsPlandeCuentas
     End Function
     ''' <summary>
     ''' Removes the account from conPlanIFRS for every period, because there is no periodo filter.
-    ''' Always returns True.
+    ''' Returns the result of EjecutarSQL.
     ''' </summary>
     Public Function Borrar_IFRS() As Boolean
         Dim resultado As Boolean = False
@@ -539,8 +538,7 @@ Public Class ClsPlandeCuentas
         Sql = " DELETE conPlanIFRS "
         Sql += " WHERE  cuenta = '" & SqlTexto(_cuenta) & "'"
 
-        _bd.EjecutarSQL(Sql, False, True)
-        resultado = True
+        resultado = _bd.EjecutarSQL(Sql, False, True)
 
 
         Return resultado

@@ -164,8 +164,7 @@ Module MdlVariables
         ErrorLog(sPathName, sMsg, sMsg2)
 
         If MostrarMsgBox Then
-            ' The box always uses the Error icon.
-            MessageBoxEx.Show(sMsg, titulo, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MessageBoxEx.Show(sMsg, titulo, MessageBoxButtons.OK, TipoDeMsgBox)
         End If
         ' The message queue is pumped only when both informar_errores and info_error are true.
         If informar_errores And info_error Then
@@ -221,8 +220,8 @@ Module MdlVariables
 
             If Not (System.IO.File.Exists(NLogfile)) Then
                 ' Only the first write of a day creates the file, so only that entry gets this
-                ' header of system details. It replaces any sErrMsg2 the caller passed in.
-                sErrMsg2 = vbCrLf & _
+                ' header of system details, after any sErrMsg2 the caller passed in.
+                sErrMsg2 = sErrMsg2 & vbCrLf & _
                                     "                        SISTEMA: " + Application.ProductName + " Version: " + Application.ProductVersion
 
 
@@ -364,6 +363,7 @@ Module MdlVariables
             Log(dirdellog, String.Format("Perdida de Conexión Sensor BD – ‘{0}’", ex.Message), ex.Message, False, MessageBoxIcon.Asterisk, "Cuadro de Mensaje", True)
 
             mensaje_error = ex.Message
+            DBConn.Dispose()
             Return False
         End Try
 

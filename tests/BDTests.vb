@@ -98,6 +98,10 @@ Public Class BDTests
     <Fact>
     Sub ConexionOK_y_validar_coneccion_segun_la_clave_y_con_una_mala_lo_registran()
         Preparar()
+        Dim conexion As New ClsConexion
+        conexion.BDD_("PELDAREX")
+        Assert.Equal("PELDAREX", New SqlConnection(StrCon).Database)
+        conexion.BDD_(bdempresa)
         Assert.True(ConexionOK())
         Assert.True(validar_coneccion())
         Dim buena = pass

@@ -2,16 +2,21 @@
 Public Class ClsEncabezadoTests
     Implements IDisposable
     Private ReadOnly globales() As String
+    Private ReadOnly cuadros As New List(Of String)
+    Private ReadOnly vigia As Timer
 
     Sub New()
         Preparar()
         globales = {codigodoc, codigosuc, login_id}
+        vigia = Comun.Vigia(cuadros)
     End Sub
 
     Sub Dispose() Implements IDisposable.Dispose
         codigodoc = globales(0)
         codigosuc = globales(1)
         login_id = globales(2)
+        vigia.Dispose()
+        Assert.Empty(cuadros)
     End Sub
 
     ''' <summary>Cabecera (grudoc, coddoc, numinv) con pares columna, valor.</summary>
@@ -269,6 +274,7 @@ Public Class ClsEncabezadoTests
         Dim f = Enc(10, 5502, 400)
         Assert.True(f.desde_guia())
         Assert.Equal(1, f.saltarstock)
+        Doc(10, 5503, 500, "codsii", 61, "tip_con", 5502, "doc_con", 401)
         Assert.False(Enc(10, 5502, 401).desde_guia())
 
         Assert.True(f.elimina_consolidaguias("400", "5502"))
@@ -358,7 +364,7 @@ Public Class ClsEncabezadoTests
             Linea(10, 5701, n, 2, "dos " & n)
         Next
         Dim e = Enc(10, 5701, 0)
-        Dim hora = "x" & Now.Ticks
+        Dim hora = "x'" & Now.Ticks
         Assert.True(e.Exportar_DocumentosE(hora, "01/07/2031", "02/07/2031", "0", "x7"))
         Assert.StartsWith("2 registros", Assert.Single(mensajes_exp))
         Assert.True(e.Exportar_DocumentosD(hora, "57011", "57012", "1", "x7"))

@@ -24,9 +24,9 @@ Module Comun
     ''' <summary>
     ''' Contesta, como lo haría el usuario, el próximo cuadro cuyo título es titulo, pulsando el botón que da
     ''' resultado (Mono los reconoce por su texto: Yes, No, Cancel, OK). El temporizador corre en el bucle del
-    ''' cuadro modal del mismo hilo.
+    ''' cuadro modal del mismo hilo; se devuelve para pararlo si el cuadro no llega.
     ''' </summary>
-    Sub Responder(ByVal titulo As String, ByVal resultado As DialogResult, Optional ByVal vistos As List(Of String) = Nothing)
+    Function Responder(ByVal titulo As String, ByVal resultado As DialogResult, Optional ByVal vistos As List(Of String) = Nothing) As Timer
         Dim t As New Timer With {.Interval = 150}
         AddHandler t.Tick, Sub()
                                For Each f As Form In Application.OpenForms.Cast(Of Form).ToList
@@ -41,7 +41,21 @@ Module Comun
                                Next
                            End Sub
         t.Start()
-    End Sub
+        Return t
+    End Function
+
+    ''' <summary>Cierra cada cuadro modal que se abra (un error de SQL abre uno en BD.Log) y anota su título en cuadros.</summary>
+    Function Vigia(ByVal cuadros As List(Of String)) As Timer
+        Dim t As New Timer With {.Interval = 100}
+        AddHandler t.Tick, Sub()
+                               For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Modal).ToList
+                                   cuadros.Add(f.Text)
+                                   f.Close()
+                               Next
+                           End Sub
+        t.Start()
+        Return t
+    End Function
 
     Function Botones(ByVal c As Control) As IEnumerable(Of Button)
         Return c.Controls.OfType(Of Button).Concat(c.Controls.Cast(Of Control).SelectMany(Function(h) Botones(h)))

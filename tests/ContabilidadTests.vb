@@ -4,17 +4,17 @@ Public Class ContabilidadTests
 
     ' Un error de SQL abre un cuadro (BD.Log): se cierra y se anota, y la prueba falla al terminar.
     Private ReadOnly cuadros As New List(Of String)
-    Private ReadOnly vigia As New Timer With {.Interval = 100}
+    Private ReadOnly vigia As Timer
 
     Sub New()
         Preparar()
-        AddHandler vigia.Tick, Sub()
-                                   For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Modal).ToList
-                                       cuadros.Add(f.Text)
-                                       f.Close()
-                                   Next
-                               End Sub
-        vigia.Start()
+        vigia = Comun.Vigia(cuadros)
+    End Sub
+
+    ''' <summary>El error esperado abrió un solo cuadro, que se olvida.</summary>
+    Private Sub UnCuadro()
+        Assert.Single(cuadros)
+        cuadros.Clear()
     End Sub
 
     Sub Dispose() Implements IDisposable.Dispose
@@ -34,12 +34,20 @@ Public Class ContabilidadTests
         Assert.False(p.Leer())
         p.Largo_cla = 1 : p.Largo_sub = 2 : p.Largo_cta = 3 : p.Largo_cla_IFRS = 4 : p.Largo_sub_IFRS = 5 : p.Largo_cta_IFRS = 6
         p.Foliacion = 1 : p.Periodo = 2091 : p.Mes = 7 : p.FechaFija = 1 : p.Fecha = #3/25/2091#
+        For Each n In Textos
+            CallByName(p, n, CallType.Let, n & "'w")
+        Next
         Assert.True(p.Grabar())
         Assert.Equal(1, CInt(Sql("SELECT COUNT(*) FROM conParametros")))
+        Dim r As New ClsParametrosCon(StrCon)
+        Assert.True(r.Leer())
         For Each n In Textos
+            Assert.Equal(n & "'w", CallByName(r, n, CallType.Get))
             CallByName(p, n, CallType.Let, n & "'x")
         Next
         p.Mes = 8
+        p.agno = "2099"
+        Assert.False(p.Leer_Periodo())
         Assert.True(p.Grabar())
         Assert.Equal(1, CInt(Sql("SELECT COUNT(*) FROM conParametros")))
 
@@ -69,7 +77,15 @@ Public Class ContabilidadTests
         q.mes03 = False : q.mes01 = True
         Assert.True(q.Grabar_Periodo())
         Assert.Equal("1,1,0,1", Sql("SELECT concat_ws(',', COUNT(*), MAX(mes01), MAX(mes03), MAX(mes12)) FROM ConPeriodos WHERE año = 2091"))
-        Assert.False(New ClsParametrosCon(StrCon) With {.agno = "2092"}.Leer_Periodo())
+        q.agno = "2092"
+        Assert.False(q.Leer_Periodo())
+        Assert.Equal({False, False}, {q.mes01, q.mes12})
+        Assert.True(q.Grabar_Periodo())
+        Assert.Equal("0,0", Sql("SELECT concat_ws(',', mes01, mes12) FROM ConPeriodos WHERE año = 2092"))
+
+        Dim n As New ClsParametrosCon(StrCon) With {.agno = "2091"}
+        Assert.False(n.Grabar_Periodo())
+        UnCuadro()
     End Sub
 
     <Fact>
@@ -108,10 +124,12 @@ Public Class ContabilidadTests
         Assert.Equal({"Caja", "I-1", "F1847", "F22"}, {l.Descripcion, l.Ifrs, l.ClasForm1847, l.CodForm22})
         Assert.Equal({1, 2, 3, 4, 5, 7, 1, 1, 1, 1}, {l.MarcaCtacte, l.MarcaDocumento, l.MarcaItem, l.MarcaMoneda, l.MarcaNegocio,
                                                    l.TipoAnalisis, CInt(l.Naturaleza), CInt(l.Clase), CInt(l.Subclase), CInt(l.Imputacion)})
-        l.Descripcion = "Caja d'Or" : l.marcaFlujo = 9
+        l.Descripcion = "Caja d'Or" : l.Subclase = Nothing : l.Logmod = "bea"
         Assert.True(l.Grabar())
-        Assert.Equal("1,Caja d'Or,9,admin", Sql("SELECT concat_ws(',', COUNT(*), MAX(descripcion), MAX(marcaflujo), MAX(logmod)) " &
-                                               "FROM conPlanCuentas WHERE cuenta = '1101001' AND fecing IS NOT NULL"))
+        Assert.Equal("1,Caja d'Or,6,0,ana,bea", Sql("SELECT concat_ws(',', COUNT(*), MAX(descripcion), MAX(marcaflujo), MAX(subclase), MAX(loging), MAX(logmod)) " &
+                                                  "FROM conPlanCuentas WHERE cuenta = '1101001' AND fecing IS NOT NULL"))
+        Assert.False(Cuenta(2091, "1101001").Grabar())
+        UnCuadro()
     End Sub
 
     <Fact>
@@ -134,9 +152,11 @@ Public Class ContabilidadTests
         Assert.True(c.Grabar_IFRS())
         Dim l = Cuenta(2091, "I9")
         Assert.True(l.Leer_IFRS())
-        l.Descripcion = "Activo IFRS"
+        l.Descripcion = "Activo IFRS" : l.Logmod = "bea"
         Assert.True(l.Grabar_IFRS())
-        Assert.Equal("1,Activo IFRS,admin", Sql("SELECT concat_ws(',', COUNT(*), MAX(descripcion), MAX(logmod)) FROM conPlanIFRS WHERE periodo = 2091 AND cuenta = 'I9'"))
+        Assert.Equal("1,Activo IFRS,ana,bea", Sql("SELECT concat_ws(',', COUNT(*), MAX(descripcion), MAX(loging), MAX(logmod)) FROM conPlanIFRS WHERE periodo = 2091 AND cuenta = 'I9'"))
+        Assert.False(Cuenta(2091, "I9").Grabar_IFRS())
+        UnCuadro()
         Assert.False(Hay("conPlanCuentas", 2091, "I9"))
         Assert.True(l.Borrar_IFRS())
         Assert.False(Hay("conPlanIFRS", 2091, "I9") Or Hay("conPlanIFRS", 2092, "I9"))

@@ -43,7 +43,7 @@ Public Class MdlVariablesTests
         Log(dir, "tercero", "detalle tres", False)
         Dim texto = File.ReadAllText(archivo)
         Assert.Equal(1, CountOf(texto, "SISTEMA:"))
-        Assert.DoesNotContain("detalle uno", texto)
+        Assert.Contains("detalle uno", texto)
         Assert.Contains("==> primero", texto)
         Assert.Contains("==> segundo", texto)
         Assert.Contains("detalle dos", texto)
