@@ -33,7 +33,7 @@ Public Class FrmDiseñaDocVentas
     Public Sub New()
         InitializeComponent()
         ' These are process-wide Stimulsoft events, so the handlers react to any designer's open,
-        ' save and close, not only designerControl1.
+        ' save and close, not only designerControl1. They are removed when the form is disposed.
         AddHandler Stimulsoft.Report.StiOptions.Engine.GlobalEvents.SavingReportInDesigner, AddressOf GlobalEvents_SavingReportInDesigner
 
         AddHandler Stimulsoft.Report.StiOptions.Engine.GlobalEvents.LoadingReportInDesigner, AddressOf GlobalEvents_LoadingReportInDesigner
@@ -41,6 +41,12 @@ Public Class FrmDiseñaDocVentas
 
         unencabezado = New ClsEncabezado(StrCon)
 
+    End Sub
+
+    Private Sub FrmDiseñaDocVentas_Disposed(sender As Object, e As System.EventArgs) Handles Me.Disposed
+        RemoveHandler Stimulsoft.Report.StiOptions.Engine.GlobalEvents.SavingReportInDesigner, AddressOf GlobalEvents_SavingReportInDesigner
+        RemoveHandler Stimulsoft.Report.StiOptions.Engine.GlobalEvents.LoadingReportInDesigner, AddressOf GlobalEvents_LoadingReportInDesigner
+        RemoveHandler Stimulsoft.Report.StiOptions.Engine.GlobalEvents.ClosingDesigner, AddressOf GlobalEvents_ClosingReportInDesigner
     End Sub
 
     Private Sub Form1_Load(sender As System.Object, e As System.EventArgs) Handles Me.Load
@@ -111,6 +117,7 @@ Public Class FrmDiseñaDocVentas
 
     Private Function Guardar_reporte() As Boolean  'Guarda el reporte en el Servidor
 
+        Dim MyConnection As New System.Data.SqlClient.SqlConnection(StrCon)
         Try
             Dim mystream As System.IO.MemoryStream
             Guardar_reporte = True
@@ -124,27 +131,28 @@ Public Class FrmDiseñaDocVentas
             Dim myByte2(mystream.Length - 1) As Byte
             myByte2 = mystream.ToArray
 
-            Dim MyConnection As New System.Data.SqlClient.SqlConnection(StrCon)
             Dim Sql As String = ""
 
             ' An id of 0 means no row exists yet. The insert's new id is stored here so later
-            ' saves update that same row.
+            ' saves update that same row. Outside addon mode the template lives in VenFormatos under
+            ' nombrearchivo, where Obtener_Reporte looks for it.
             If iddiseño = 0 Then
 
-                Sql += "      INSERT INTO priformatos (tipo,nombre_archivo,archivo)"
-                Sql += "      VALUES('CAL','CERTIFICADO CALIDAD', @FileData)"
+                Sql += "      INSERT INTO " & IIf(addon, "priformatos", "VenFormatos") & " (tipo,nombre_archivo,archivo)"
+                Sql += "      VALUES('CAL'," & IIf(addon, "'CERTIFICADO CALIDAD'", "@nombre_archivo") & ", @FileData)"
                 ' Returns the identity of the inserted row as the ExecuteScalar result.
                 Sql += "  Select @@Identity"
 
                 Dim cmd = New SqlCommand(Sql, MyConnection)
                 cmd.Parameters.Add(New SqlClient.SqlParameter("@id", iddiseño))
                 cmd.Parameters.Add(New SqlClient.SqlParameter("@FileData", myByte2))
+                cmd.Parameters.Add(New SqlClient.SqlParameter("@nombre_archivo", Me.nombrearchivo))
                 MyConnection.Open()
                 iddiseño = cmd.ExecuteScalar()
 
             Else
 
-                Sql += "     UPDATE priformatos "
+                Sql += "     UPDATE " & IIf(addon, "priformatos ", "VenFormatos ")
                 Sql += "     SET archivo = @FileData"
                 Sql += "     WHERE id=@id"
 
@@ -163,6 +171,7 @@ Public Class FrmDiseñaDocVentas
 
         Catch ex As Exception
             ' Returning False lets the closing handler keep the designer open.
+            MyConnection.Close()
             Guardar_reporte = False
             MessageBox.Show(ex.ToString)
 
@@ -180,7 +189,9 @@ Public Class FrmDiseñaDocVentas
 
 
         report = Obtener_Reporte()
-        If IsNothing(report) Then
+        If cerrar Then
+            Me.Close()
+        ElseIf IsNothing(report) Then
             Dim myrta As Integer
             myrta = PreguntaSimple_Msgbox("Archivo No Existe ¿Desea Crear Uno en Blanco?", "Confirmación")
             If myrta = MsgBoxResult.Yes Then
@@ -233,7 +244,7 @@ Public Class FrmDiseñaDocVentas
             If addon = True Then
                 sql = "Select nombre_archivo,archivo FROM PriFormatos WHERE id=@id"
             Else
-                sql = "Select nombre_archivo,archivo FROM VenFormatos WHERE nombre_archivo=@nombre_archivo"
+                sql = "Select id,nombre_archivo,archivo FROM VenFormatos WHERE nombre_archivo=@nombre_archivo"
             End If
             MyDataAdapter = New System.Data.SqlClient.SqlDataAdapter(sql, MyConnection)
 
@@ -252,9 +263,16 @@ Public Class FrmDiseñaDocVentas
             ' cargar_reporte treats as a missing template.
             myByte = MyDataSet.Tables(0).Rows(0)("archivo")
             reportaux.Load(myByte)
+            ' The row found by name is the one later saves update.
+            If addon = False Then iddiseño = MyDataSet.Tables(0).Rows(0)("id")
 
             Return reportaux
 
+        Catch exc As SqlException
+            ' A failed query is not a missing template: it is reported and the designer closes.
+            Error_Msgbox(exc.Message)
+            cerrar = True
+            Return Nothing
         Catch exc As Exception
 
             Return Nothing

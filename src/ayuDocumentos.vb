@@ -145,7 +145,8 @@ Public Class ayuDocumentos
     Private Sub dgvAyuda_KeyPress(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles dgvAyuda.KeyPress
         Dim dr As DataGridViewRow = dgvAyuda.CurrentRow
         Dim cc As Integer
-        cc = dgvAyuda.CurrentCell.ColumnIndex
+        ' With no current cell (a search that found nothing), typing searches the last column again.
+        cc = If(dgvAyuda.CurrentCell Is Nothing, Val(colum), dgvAyuda.CurrentCell.ColumnIndex)
         ' Remembers the column the user typed in, so FILTRAR knows which field the search text
         ' applies to. Only the first three grid columns (number, RUT, name) open the search box.
         colum = cc
@@ -220,6 +221,14 @@ Public Class ayuDocumentos
             Else
                 selectSQL &= " SELECT correlativo, codsii, numdoc, fecha, protocolo"
                 selectSQL &= " FROM addCalidadEnc"
+                Select Case colum
+                    Case 0
+                        selectSQL &= " WHERE correlativo like '%' + @buscar + '%'"
+                    Case 1
+                        selectSQL &= " WHERE codsii like '%' + @buscar + '%'"
+                    Case 2
+                        selectSQL &= " WHERE numdoc like '%' + @buscar + '%'"
+                End Select
 
             End If
 
@@ -240,20 +249,22 @@ Public Class ayuDocumentos
             Pn_Buscar.Visible = False
             dgvAyuda.Focus()
             ' Puts the cursor on the searched column of the first row, so the next keystroke
-            ' searches the same field again.
+            ' searches the same field again. The first three columns are number, RUT and name for
+            ' documents, and correlativo, codsii and numdoc for certificates.
             If dgvAyuda.RowCount >= 1 Then
                 Select Case colum
                     Case 0
-                        dgvAyuda.CurrentCell = dgvAyuda.Rows(0).Cells("numinv")
+                        dgvAyuda.CurrentCell = dgvAyuda.Rows(0).Cells(0)
                     Case 1
-                        dgvAyuda.CurrentCell = dgvAyuda.Rows(0).Cells("rutcte")
+                        dgvAyuda.CurrentCell = dgvAyuda.Rows(0).Cells(1)
                     Case 2
-                        dgvAyuda.CurrentCell = dgvAyuda.Rows(0).Cells("nomcte")
+                        dgvAyuda.CurrentCell = dgvAyuda.Rows(0).Cells(2)
                     Case Else
                         Exit Sub
                 End Select
             End If
         Catch eEndUser As Exception
+            connection.Close()
             ' On failure the grid stays empty, because its DataSource was cleared before the query
             ' ran.
             Call Log(dirdellog, String.Format("ERROR – ‘{0}’", "Error al Cargar Datos ", Name), eEndUser.StackTrace, True, _

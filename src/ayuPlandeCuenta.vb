@@ -150,7 +150,7 @@ Public Class ayuPlandeCuenta
                                     newnode.Name = da_r3("descripcion").ToString
                                     newnode.Text = arma_codigo(da_r3("Naturaleza"), da_r3("Clase"), da_r3("Subclase"), da_r3("imputacion"))
 
-                                    newnode.Tag = da_r2("imputacion").ToString.PadLeft(lcue, "0")
+                                    newnode.Tag = da_r3("imputacion").ToString.PadLeft(lcue, "0")
                                     tempnode2.Nodes.Add(newnode)
                                 End If
                             Next

@@ -89,22 +89,22 @@ Public Class PantallasTests
 
     '---------------------------------------------------------------- Diseñador de plantillas
 
-    ' El diseñador como lo abre Inicio (add-on, Tag = código SII 933). Inicio abre uno por proceso; los eventos
-    ' globales de Stimulsoft guardan los manejadores de cada formulario, así que al terminar se sueltan.
-    Private Shared Sub Diseñador(ByVal id As Long, ByVal accion As Action(Of FrmDiseñaDocVentas))
+    ' El diseñador como lo abre Inicio (add-on, Tag = código SII 933), o fuera del add-on; al terminar se desecha,
+    ' como lo haría quien lo abre, y suelta sus manejadores de los eventos globales de Stimulsoft.
+    Private Shared Sub Diseñador(ByVal id As Long, ByVal accion As Action(Of FrmDiseñaDocVentas), Optional ByVal addon As Boolean = True)
         Preparar()
         Sql("DELETE FROM venDocumentos WHERE codsii = 933")
         Sql("INSERT INTO venDocumentos (grudoc, coddoc, codsii) VALUES (10, 933, 933)")
         Sql("INSERT INTO Registro (rut, razonsocial) SELECT @p0, 'Empresa Prueba' WHERE NOT EXISTS (SELECT 1 FROM Registro WHERE rut = @p0)", CInt(rutempresa))
-        Dim frm As New FrmDiseñaDocVentas With {.addon = True, .Tag = "933", .iddiseño = id}
-        Try
+        Using frm As New FrmDiseñaDocVentas With {.addon = addon, .Tag = "933", .iddiseño = id}
             Ver(frm, Sub() accion(frm))
-        Finally
-            For Each f In GetType(Stimulsoft.Report.StiOptions.Engine.GlobalEvents).GetFields(Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic)
-                f.SetValue(Nothing, Nothing)
-            Next
-        End Try
+        End Using
     End Sub
+
+    Private Shared Function Nueva(ByVal tabla As String, ByVal nombre As String, ByVal texto As String) As Long
+        Return Sql("INSERT INTO " & tabla & " (tipo, nombre_archivo, archivo) VALUES ('CAL', @p0, @p1) SELECT @@Identity", nombre,
+                   Text.Encoding.UTF8.GetBytes("<StiReport><ReportName /><Template>" & texto & "</Template></StiReport>"))
+    End Function
 
     Private Shared Function Plantilla(ByVal id As Long) As String
         Return Text.Encoding.UTF8.GetString(Sql("SELECT archivo FROM PriFormatos WHERE id = @p0", id))
@@ -122,6 +122,9 @@ Public Class PantallasTests
     <Fact>
     Sub Diseñador_sin_plantilla_crea_una_en_blanco_con_los_datos_y_Guardar_actualiza_esa_fila()
         Preparar()
+        Dim otra = Nueva("PriFormatos", "PRUEBA", "Otra")
+        Diseñador(otra, Sub(frm) frm.Close())
+        Sql("UPDATE PriFormatos SET archivo = @p0 WHERE id = @p1", Text.Encoding.UTF8.GetBytes("<StiReport><ReportName /><Template>Cambiada</Template></StiReport>"), otra)
         Dim filas As Long = Sql("SELECT COUNT(*) FROM PriFormatos") + 1
         Responder("Confirmación", DialogResult.Yes)
         Diseñador(0, Sub(frm)
@@ -137,6 +140,7 @@ Public Class PantallasTests
                          Boton(frm, "Save")
                          Assert.Equal(id, frm.iddiseño)
                          Assert.Contains("<Template>Lote aprobado</Template>", Plantilla(id))
+                         Assert.Contains(">Cambiada<", Plantilla(otra))
                          frm.Close()
                          Assert.False(frm.Visible)
                      End Sub)
@@ -192,6 +196,35 @@ Public Class PantallasTests
                           Boton(frm, "Save")
                           Assert.Contains(">Desde archivo<", Plantilla(id))
                       End Sub)
+    End Sub
+
+    <Fact>
+    Sub Diseñador_fuera_del_add_on_guarda_la_plantilla_en_la_fila_de_VenFormatos_que_leyo()
+        Preparar()
+        Sql("DELETE FROM VenFormatos WHERE nombre_archivo = 'CERTIFICADO DE CALIDAD'")
+        Nueva("VenFormatos", "CERTIFICADO DE CALIDAD", "Original")
+        Dim filas As Long = Sql("SELECT COUNT(*) FROM PriFormatos")
+        Diseñador(0, Sub(frm)
+                         Teclas(Editor(frm), "^{END} uno")
+                         Boton(frm, "Save")
+                     End Sub, False)
+        Assert.Equal(filas, CLng(Sql("SELECT COUNT(*) FROM PriFormatos")))
+        Assert.Contains(">Original uno<", Text.Encoding.UTF8.GetString(Sql("SELECT archivo FROM VenFormatos WHERE nombre_archivo = 'CERTIFICADO DE CALIDAD'")))
+    End Sub
+
+    <Fact>
+    Sub Diseñador_si_la_consulta_falla_lo_avisa_y_se_cierra_sin_ofrecer_una_en_blanco()
+        Preparar()
+        Dim vistos As New List(Of String)
+        Dim t = {Responder("Confirmación", DialogResult.No, vistos), Responder("Error", DialogResult.OK, vistos)}
+        Sql("ALTER TABLE PriFormatos RENAME TO PriFormatos_x")
+        Try
+            Diseñador(Nueva("PriFormatos_x", "PRUEBA", "Guardada"), Sub(frm) Application.DoEvents())
+        Finally
+            Sql("ALTER TABLE PriFormatos_x RENAME TO PriFormatos")
+            Array.ForEach(t, Sub(x) x.Stop())
+        End Try
+        Assert.Equal({"Error"}, vistos)
     End Sub
 
     '---------------------------------------------------------------- Ayuda de documentos y certificados
@@ -270,6 +303,10 @@ Public Class PantallasTests
                      Assert.Equal("rutcte", frm.dgvAyuda.CurrentCell.OwningColumn.Name)
                      Teclas(frm.dgvAyuda, "{RIGHT}beta{ENTER}")
                      Assert.Equal("7044,7022", Columna(frm, "numinv"))
+                     Teclas(frm.dgvAyuda, "gama{ENTER}")
+                     Assert.Equal("", Columna(frm, "numinv"))
+                     Teclas(frm.dgvAyuda, "alfa{ENTER}")
+                     Assert.Equal("7033,7011", Columna(frm, "numinv"))
                  End Sub)
     End Sub
 
@@ -298,8 +335,14 @@ Public Class PantallasTests
         Ver(frm, Sub()
                      Dim filas = frm.dgvAyuda.Rows.Cast(Of DataGridViewRow).Select(Function(r) String.Join(" ", r.Cells.Cast(Of DataGridViewCell).Select(Function(c) c.FormattedValue))).ToList
                      Assert.Contains("880001 33 7011 02-05-2025 P-881", filas)
-                     Dim i = filas.IndexOf("880002 52 7022 02-05-2025 P-882")
-                     Teclas(frm.dgvAyuda, String.Concat(Enumerable.Repeat("{DOWN}", i)) & "{ENTER}")
+                     Assert.Contains("880002 52 7022 02-05-2025 P-882", filas)
+                     Dim vistos As New List(Of String)
+                     Dim t = Responder("Error Conexión ", DialogResult.OK, vistos)
+                     Teclas(frm.dgvAyuda, "880002{ENTER}")
+                     t.Stop()
+                     Assert.Empty(vistos)
+                     Assert.Equal("880002", Columna(frm, "correlativo"))
+                     Teclas(frm.dgvAyuda, "{ENTER}")
                  End Sub)
         Assert.Equal("880002", numerodoc)
     End Sub
@@ -346,6 +389,7 @@ Public Class PantallasTests
                      Teclas(frm.TextBox1, "banco{ENTER}")
                      Assert.Equal("2 Resultados", frm.LblInfo.Text)
                      Assert.Equal("1-01-001-0002", frm.AdvTree1.SelectedNode.Text)
+                     Assert.Equal("0002", frm.AdvTree1.SelectedNode.Tag)
                      Teclas(frm.AdvTree1, " ")
                      Assert.Equal("2-01-001-0003", frm.AdvTree1.SelectedNode.Text)
                      Teclas(frm.AdvTree1, " ")
