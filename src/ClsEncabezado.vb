@@ -1000,8 +1000,7 @@ Public Class ClsEncabezado
         If codigodoc <> "" And _grudoc <> "" And _numinv <> "" Then
 
 
-            _bd.EjecutarSQL(sql, False)
-            MarcaImpreso = True
+            MarcaImpreso = _bd.EjecutarSQL(sql, False)
 
         Else
             MarcaImpreso = False
@@ -1020,8 +1019,7 @@ Public Class ClsEncabezado
         If codigodoc <> "" And _grudoc <> "" And _numinv <> "" Then
 
 
-            _bd.EjecutarSQL(sql, False)
-            Return True
+            Return _bd.EjecutarSQL(sql, False)
 
         Else
             Return False
@@ -1180,6 +1178,12 @@ Public Class ClsEncabezado
 
                 If Not IsDBNull(reader("glosa")) Then
                     _glosa = reader("glosa")
+                End If
+                If Not IsDBNull(reader("gloser")) Then
+                    _gloser = reader("gloser")
+                End If
+                If Not IsDBNull(reader("numleg")) Then
+                    _numleg = reader("numleg")
                 End If
 
 
@@ -1579,8 +1583,7 @@ Public Class ClsEncabezado
             sql &= "," & _numinv
             sql &= ",0" & _codbod
             sql &= ",0" & _boddes
-            Call _bd.EjecutarSQL(sql, False)
-            Borrar = True
+            Borrar = _bd.EjecutarSQL(sql, False)
         End If
         'Se marca para eliminar.
         _isondatabase = True
@@ -2063,8 +2066,7 @@ Public Class ClsEncabezado
             sql &= _grudoc
             sql &= "," & codigodoc
             sql &= "," & _numinv
-            Call _bd.EjecutarSQL(sql, False)
-            Borrar_Registro_Boletas = True
+            Borrar_Registro_Boletas = _bd.EjecutarSQL(sql, False)
         End If
         'Se marca para eliminar.
         _isondatabase = True
@@ -2311,8 +2313,7 @@ Public Class ClsEncabezado
             sql &= ", " & _codloc
             sql &= ", " & _codbod
             sql &= ", " & 1
-            Call _bd.EjecutarSQL(sql, False)
-            Borrar_Vale = True
+            Borrar_Vale = _bd.EjecutarSQL(sql, False)
         End If
         'Se marca para eliminar.
         _isondatabase = True
@@ -2445,8 +2446,7 @@ Public Class ClsEncabezado
             sql &= ", " & _tipref1
             sql &= ", '" & login_id & "'"
 
-            Call _bd.EjecutarSQL(sql, False)
-            retorno = True
+            retorno = _bd.EjecutarSQL(sql, False)
 
         End If
         _isondatabase = True

@@ -137,6 +137,7 @@ Public Class ClsEncabezadoTests
             Dim e = Nueva(10, 5201, n)
             e.Operatoria = ops(n - 1)
             e.glosa = "nueva " & n
+            e.numleg = "55" : e.gloser = "servicio"
             e.total = "100"
             Assert.True(e.Grabar(0, True, False), "nueva " & ops(n - 1))
             e.glosa = "cambiada " & n
@@ -150,7 +151,7 @@ Public Class ClsEncabezadoTests
             Linea(10, 5201, n, 1, "línea")
             Dim l = Enc(10, 5201, n)
             Assert.True(l.Leer())
-            ComoLaBase(l, 10, 5201, n, "codsii fecdoc fecven rutcte glosa total codloc tipref1 docref1 fecref1 pordescuento loging")
+            ComoLaBase(l, 10, 5201, n, "codsii fecdoc fecven rutcte glosa total codloc tipref1 docref1 fecref1 pordescuento loging numleg gloser")
             Assert.Equal({"cambiada " & n, CStr(200 + n), "4", "77", "grabador"}, {l.glosa, l.total, l.codloc, l.docref1, l.loging})
             Assert.Equal(1.5D, Col("pordescuento", 10, 5201, n))
             Assert.Equal(#5/6/2026 11:12:13 AM#, l.fecdoc)
