@@ -150,8 +150,7 @@ Public Class PantallasTests
     <Fact>
     Sub Diseñador_al_cerrar_con_cambios_pregunta_Cancelar_sigue_abierto_Si_guarda_No_descarta()
         Preparar()
-        Dim id As Long = Sql("INSERT INTO PriFormatos (tipo, nombre_archivo, archivo) VALUES ('CAL', 'PRUEBA', @p0) SELECT @@Identity",
-                             Text.Encoding.UTF8.GetBytes("<StiReport><ReportName /><Template>Original</Template></StiReport>"))
+        Dim id = Nueva("PriFormatos", "PRUEBA", "Original")
         Diseñador(id, Sub(frm)
                           Teclas(Editor(frm), "^{END} uno")
                           Dim vistos As New List(Of String)
@@ -179,8 +178,7 @@ Public Class PantallasTests
         Preparar()
         Dim archivo = IO.Path.Combine(IO.Path.GetTempPath(), "plantilla933.mrt")
         IO.File.WriteAllText(archivo, "<StiReport><ReportName>Archivo</ReportName><Template>Desde archivo</Template></StiReport>")
-        Dim id As Long = Sql("INSERT INTO PriFormatos (tipo, nombre_archivo, archivo) VALUES ('CAL', 'PRUEBA', @p0) SELECT @@Identity",
-                             Text.Encoding.UTF8.GetBytes("<StiReport><ReportName /><Template>Original</Template></StiReport>"))
+        Dim id = Nueva("PriFormatos", "PRUEBA", "Original")
         Diseñador(id, Sub(frm)
                           Dim t As New Timer With {.Interval = 200}
                           AddHandler t.Tick, Sub()
