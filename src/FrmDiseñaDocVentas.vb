@@ -49,7 +49,7 @@ Public Class FrmDiseñaDocVentas
         RemoveHandler Stimulsoft.Report.StiOptions.Engine.GlobalEvents.ClosingDesigner, AddressOf GlobalEvents_ClosingReportInDesigner
     End Sub
 
-    Private Sub Form1_Load(sender As System.Object, e As System.EventArgs) Handles Me.Load
+    Private Sub FrmDiseñaDocVentas_Load(sender As System.Object, e As System.EventArgs) Handles Me.Load
         ' Tag supplies both the numeric document code and the SII code string.
         coddoc = Me.Tag
         codsii = Me.Tag

@@ -214,9 +214,9 @@ Module MdlVariables
             sLogFormat = Date.Now.ToShortDateString().ToString().Replace("-", "/") & " " & Date.Now.ToLongTimeString().ToString() & " ==> "
             ' There is one file per day, named from the short date with "/" replaced by "-". The
             ' name therefore follows the current culture's date format.
-            Dim sYear As String = "Lannevex_Log_" + Date.Now.ToShortDateString().ToString().Replace("/", "-") + ".log"
+            Dim sLogName As String = "Lannevex_Log_" + Date.Now.ToShortDateString().ToString().Replace("/", "-") + ".log"
 
-            Dim NLogfile As String = System.IO.Path.Combine(sPathName, sYear)
+            Dim NLogfile As String = System.IO.Path.Combine(sPathName, sLogName)
 
             If Not (System.IO.File.Exists(NLogfile)) Then
                 ' Only the first write of a day creates the file, so only that entry gets this

@@ -123,7 +123,7 @@ Public Class ayuDocumentos
         End Try
 
     End Sub
-    Private Sub ayuDoctos_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub ayuDocumentos_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
 
         If tipo = 0 Then
@@ -303,7 +303,7 @@ Public Class ayuDocumentos
             Me.Close()
         End If
     End Sub
-    Private Sub ayuDoctos2_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub ayuDocumentos_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         Me.Tag = ""
 
     End Sub

@@ -169,7 +169,7 @@ Public Class ayuPlandeCuenta
 
     End Sub
 
-    Private Sub AdvTree2_NodeDoubleClick(ByVal sender As System.Object, ByVal e As DevComponents.AdvTree.TreeNodeMouseEventArgs) Handles AdvTree1.NodeDoubleClick
+    Private Sub AdvTree1_NodeDoubleClick(ByVal sender As System.Object, ByVal e As DevComponents.AdvTree.TreeNodeMouseEventArgs) Handles AdvTree1.NodeDoubleClick
         ' The root is level 0, so level 4 holds only posting accounts; folder nodes never return a
         ' code.
         If e.Node.Level = 4 Then
