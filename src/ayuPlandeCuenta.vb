@@ -325,13 +325,13 @@ Public Class ayuPlandeCuenta
 
     Private Sub TextBox1_KeyPress(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles TextBox1.KeyPress
         ' Enter runs the search; marking it handled keeps the key from reaching the text box.
-        If e.KeyChar = Chr(13) Then
+        If e.KeyChar = Chr(Keys.Enter) Then
             e.Handled = True
             Button1.PerformClick()
             Exit Sub
         End If
         ' Escape closes the dialog without setting a return code.
-        If e.KeyChar = Chr(27) Then
+        If e.KeyChar = Chr(Keys.Escape) Then
             Me.Close()
         End If
 
