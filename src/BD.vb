@@ -52,7 +52,7 @@ Public Class BD
                     Log(dirdellog, String.Format("ERROR – ‘{0}’", SQlEx.Message), info + " - " + SQlEx.StackTrace + sql, bb, Windows.Forms.MessageBoxIcon.Error, info, True)
                 Case SQlEx.Number = 108
                     Log(dirdellog, String.Format("ERROR – ‘{0}’", SQlEx.Message), info + " - " + SQlEx.StackTrace + sql, bb, Windows.Forms.MessageBoxIcon.Error, info, True)
-                Case sql.ToString.ToUpper.Contains("SP_")
+                Case sql.ToUpper.Contains("SP_")
                     Log(dirdellog, String.Format("ERROR – ‘{0}’", SQlEx.Message), info + " - " + SQlEx.StackTrace + sql, bb, Windows.Forms.MessageBoxIcon.Error, info, True)
                 Case Else
                     Log(dirdellog, String.Format("ERROR – ‘{0}’", "Al Ejecutar Consulta "), SQlEx.Message + " - " + info + "-" + SQlEx.StackTrace + sql, True, Windows.Forms.MessageBoxIcon.Error, info, True)

@@ -1477,7 +1477,7 @@ Public Class ClsEncabezado
 
         sql &= ", '" & TextoSql(_docref1.Trim) & "'"
 
-        sql &= ", 0" & _tipref2.ToString().Trim
+        sql &= ", 0" & _tipref2.Trim
 
         sql &= ", '" & TextoSql(_docref2.Trim) & "'"
 
@@ -1541,14 +1541,14 @@ Public Class ClsEncabezado
         sql &= ", '" & TextoSql(_fecref4) & "'"
         sql &= ", '" & TextoSql(_fecref5) & "'"
         sql &= ",0" & bodori.ToString
-        sql &= ", 0" & _totimpadi.ToString.Replace(",", ".")
+        sql &= ", 0" & _totimpadi.Replace(",", ".")
         sql &= ", " & _saltarstock
         sql &= ", 0" & _tipret
         sql &= ", 0" & _ivaret
         sql &= ", 0" & _seguro
         sql &= ", 0" & _caja
         sql &= ", 0" & _cajero
-        sql &= ", 0" & _pordescuento.ToString.Replace(",", ".")
+        sql &= ", 0" & _pordescuento.Replace(",", ".")
         sql += ", 0" & IIf(nuevo = True, 1, 0)
         sql &= ",'" & _fecdoc & "'"
         sql &= ", 0" & _origen
@@ -2422,7 +2422,7 @@ Public Class ClsEncabezado
             Conexion.Close()
         Finally
             If Not Conexion Is Nothing Then
-                CType(Conexion, IDisposable).Dispose()
+                Conexion.Dispose()
             End If
         End Try
 

@@ -327,7 +327,7 @@ Public Class FrmDiseñaDocVentas
 
         Dim myrta As DialogResult
         myrta = mysave.ShowDialog
-        If mysave.FileName.ToString <> "" Then
+        If mysave.FileName <> "" Then
             designerControl1.Report.Save(mysave.FileName)
         End If
 

@@ -210,11 +210,11 @@ Module MdlVariables
             End If
 
             ' These module-level fields are overwritten on every call.
-            sErrorTime = Date.Now.ToShortDateString().ToString().Replace("/", "")
-            sLogFormat = Date.Now.ToShortDateString().ToString().Replace("-", "/") & " " & Date.Now.ToLongTimeString().ToString() & " ==> "
+            sErrorTime = Date.Now.ToShortDateString().Replace("/", "")
+            sLogFormat = Date.Now.ToShortDateString().Replace("-", "/") & " " & Date.Now.ToLongTimeString() & " ==> "
             ' There is one file per day, named from the short date with "/" replaced by "-". The
             ' name therefore follows the current culture's date format.
-            Dim sLogName As String = "Lannevex_Log_" + Date.Now.ToShortDateString().ToString().Replace("/", "-") + ".log"
+            Dim sLogName As String = "Lannevex_Log_" + Date.Now.ToShortDateString().Replace("/", "-") + ".log"
 
             Dim NLogfile As String = System.IO.Path.Combine(sPathName, sLogName)
 

@@ -216,7 +216,7 @@ Public Class ayuPlandeCuenta
                         ' cell is searched case-sensitively.
                         If ComboBox1.SelectedIndex = 0 Then
                             nombre = asnode3.Cells(1).Text
-                            If asnode3.Cells(1).Text.ToUpper.Contains(TextBox1.Text.ToString.ToUpper) Then
+                            If asnode3.Cells(1).Text.ToUpper.Contains(TextBox1.Text.ToUpper) Then
                                 asnode3.Parent.Parent.Parent.Expand()
                                 asnode3.Parent.Parent.Expand()
                                 asnode3.Parent.Expand()
@@ -235,7 +235,7 @@ Public Class ayuPlandeCuenta
                             ' Lets a code typed without dashes, e.g. 10102, match 1-01-02-0005.
                             nombres = asnode3.Cells(0).Text.Replace("-", "") 'quitamos los guiones, para que pueda encontrar en cuentas
 
-                            If nombre.Contains(TextBox1.Text.ToString) Or nombres.Contains(TextBox1.Text.ToString) Then
+                            If nombre.Contains(TextBox1.Text) Or nombres.Contains(TextBox1.Text) Then
                                 asnode3.Parent.Parent.Parent.Expand()
                                 asnode3.Parent.Parent.Expand()
                                 asnode3.Parent.Expand()
@@ -374,7 +374,7 @@ Public Class ayuPlandeCuenta
                 Dim node As New DevComponents.AdvTree.Node
                 If Not IsNothing(AdvTree1.SelectedNode) Then
                     node = AdvTree1.SelectedNode
-                    retornoString = node.Text.Replace("-", "").ToString
+                    retornoString = node.Text.Replace("-", "")
                     Me.Close()
                 Else
                     Exit Sub
