@@ -46,14 +46,13 @@ Public Class BD
             Return True
         Catch SQlEx As SqlException
             info = "Servidor: " + conBD.DataSource.ToString + "   BD: " + conBD.Database.ToString
-            Dim bb As Boolean = msg_error_bd
             Select Case True
                 Case SQlEx.Number = 102
-                    Log(dirdellog, String.Format("ERROR – ‘{0}’", SQlEx.Message), info + " - " + SQlEx.StackTrace + sql, bb, Windows.Forms.MessageBoxIcon.Error, info, True)
+                    Log(dirdellog, String.Format("ERROR – ‘{0}’", SQlEx.Message), info + " - " + SQlEx.StackTrace + sql, msg_error_bd, Windows.Forms.MessageBoxIcon.Error, info, True)
                 Case SQlEx.Number = 108
-                    Log(dirdellog, String.Format("ERROR – ‘{0}’", SQlEx.Message), info + " - " + SQlEx.StackTrace + sql, bb, Windows.Forms.MessageBoxIcon.Error, info, True)
+                    Log(dirdellog, String.Format("ERROR – ‘{0}’", SQlEx.Message), info + " - " + SQlEx.StackTrace + sql, msg_error_bd, Windows.Forms.MessageBoxIcon.Error, info, True)
                 Case sql.ToUpper.Contains("SP_")
-                    Log(dirdellog, String.Format("ERROR – ‘{0}’", SQlEx.Message), info + " - " + SQlEx.StackTrace + sql, bb, Windows.Forms.MessageBoxIcon.Error, info, True)
+                    Log(dirdellog, String.Format("ERROR – ‘{0}’", SQlEx.Message), info + " - " + SQlEx.StackTrace + sql, msg_error_bd, Windows.Forms.MessageBoxIcon.Error, info, True)
                 Case Else
                     Log(dirdellog, String.Format("ERROR – ‘{0}’", "Al Ejecutar Consulta "), SQlEx.Message + " - " + info + "-" + SQlEx.StackTrace + sql, True, Windows.Forms.MessageBoxIcon.Error, info, True)
             End Select
@@ -99,10 +98,8 @@ Public Class BD
             Mensaje = "La consulta de datos fue Exitosa"
             Return ds
         Catch ex As Exception
-            Dim ds1 As DataSet
-            ds1 = New DataSet()
             Mensaje = "Se presento el Siguiente Error: " + ex.Message
-            Return ds1
+            Return New DataSet()
         Finally
             conBD.Close()
         End Try
@@ -135,10 +132,8 @@ Public Class BD
             Mensaje = "La consulta de datos fue Exitosa"
             Return ds
         Catch ex As Exception
-            Dim ds1 As DataSet
-            ds1 = New DataSet()
             Mensaje = "Se presento el Siguiente Error: " + ex.Message
-            Return ds1
+            Return New DataSet()
         Finally
             conBD.Close()
         End Try

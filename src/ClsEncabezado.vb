@@ -1723,7 +1723,6 @@ Public Class ClsEncabezado
     Function Exportar_DocumentosD(ByVal hora As String, ByVal inicial As String, ByVal final As String, ByVal cual As String, Optional ByVal unidad_exportacion As String = "c") As Boolean
         Dim reader As SqlClient.SqlDataReader
         Dim retorno As Boolean = False
-        Dim i As Integer = 0
         Dim mensajes As ArrayList
         Dim sql As String
         sql = "exec sp_VenExportacion_DoctosD "
@@ -1766,7 +1765,6 @@ Public Class ClsEncabezado
     Function Exportar_DocumentosE(ByVal hora As String, ByVal inicial As String, ByVal final As String, ByVal cual As String, Optional ByVal unidad_exportacion As String = "c") As Boolean
         Dim reader As SqlClient.SqlDataReader
         Dim retorno As Boolean = False
-        Dim i As Integer = 0
         Dim mensajes As ArrayList
         Dim sql As String
         sql = "exec sp_VenExportacion_DoctosE "
@@ -1805,7 +1803,6 @@ Public Class ClsEncabezado
     Function Importar_Documentos(ByVal archivo As String, ByVal tipo As Integer, ByVal unidad_importacion As String) As Boolean
         Dim reader As SqlClient.SqlDataReader
         Dim retorno As Boolean = False
-        Dim i As Integer = 0
         Dim mensajes As ArrayList
         Dim sql As String
         sql = "exec sp_VenImportacion_Doctos "
@@ -2217,7 +2214,6 @@ Public Class ClsEncabezado
     Function Leer_NP(ByVal codsii As String, ByVal numinv As String) As Boolean
         Dim sql As String
         Dim reader As SqlClient.SqlDataReader
-        Dim dt As New DataTable
         Dim valida As Boolean = False
         saltarstock = 0
         sql = " SELECT grudoc,coddoc,numinv"
@@ -2351,7 +2347,6 @@ Public Class ClsEncabezado
     Function EstadoKit(ByVal codsii As String, ByVal numinv As String) As Boolean
         Dim sql As String
         Dim reader As SqlClient.SqlDataReader
-        Dim dt As New DataTable
         Dim valida As Boolean = False
         saltarstock = 0
         sql = " SELECT consumo, entrada FROM InvReferenciasKit"
@@ -2376,7 +2371,6 @@ Public Class ClsEncabezado
         Dim ds As New DataSet
         Dim sql As String = ""
         Dim adp As SqlClient.SqlDataAdapter
-        Dim tabla As DataTable
         Dim Conexion As New SqlClient.SqlConnection(StrCon)
 
         Try
@@ -2385,7 +2379,6 @@ Public Class ClsEncabezado
             adp = New SqlClient.SqlDataAdapter(sql, Conexion)
 
             ds.DataSetName = "Datos"
-            tabla = New DataTable
 
             adp.SelectCommand.CommandText = "sp_Registro_Sel 0" & rutempresa
             adp.Fill(ds, "empresa")
@@ -2456,7 +2449,6 @@ Public Class ClsEncabezado
     Function PrimerDoc() As Boolean
         Dim sql As String
         Dim reader As SqlClient.SqlDataReader
-        Dim dt As New DataTable
         Dim valida As Boolean = False
         saltarstock = 0
         sql = " SELECT top(1) *  FROM VENENCABEZADO "

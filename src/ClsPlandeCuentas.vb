@@ -508,7 +508,6 @@ Public Class ClsPlandeCuentas
     ''' EjecutarSQL.
     ''' </summary>
     Public Function Borrar(ByVal tipo As Integer) As Boolean
-        Dim resultado As Boolean = False
         Dim Sql As String
 
         If tipo = 1 Then
@@ -521,27 +520,20 @@ Public Class ClsPlandeCuentas
             Sql += " AND  periodo = " & _periodo.ToString
         End If
 
-        resultado = _bd.EjecutarSQL(Sql, False, True)
-
-
-        Return resultado
+        Return _bd.EjecutarSQL(Sql, False, True)
     End Function
     ''' <summary>
     ''' Removes the account from conPlanIFRS for every period, because there is no periodo filter.
     ''' Returns the result of EjecutarSQL.
     ''' </summary>
     Public Function Borrar_IFRS() As Boolean
-        Dim resultado As Boolean = False
         Dim Sql As String
 
 
         Sql = " DELETE conPlanIFRS "
         Sql += " WHERE  cuenta = '" & SqlTexto(_cuenta) & "'"
 
-        resultado = _bd.EjecutarSQL(Sql, False, True)
-
-
-        Return resultado
+        Return _bd.EjecutarSQL(Sql, False, True)
     End Function
 
     ''' <summary>
@@ -550,31 +542,23 @@ Public Class ClsPlandeCuentas
     ''' Naturaleza, Clase or Subclase is 0 and matches rows stored with 0.
     ''' </summary>
     Public Function Eliminar_Naturaleza(ByVal tipo As Integer) As Boolean
-        Dim resultado As Boolean = False
         Dim Sql As String
 
         Sql = IIf(tipo = 1, " DELETE conPlanCuentas ", "DELETE conPlanIFRS ")
         Sql += " WHERE  Naturaleza = " & _naturaleza.ToString
 
-        resultado = _bd.EjecutarSQL(Sql, False, True)
-
-
-        Return resultado
+        Return _bd.EjecutarSQL(Sql, False, True)
     End Function
     Public Function Eliminar_Clase(ByVal tipo As Integer) As Boolean
-        Dim resultado As Boolean = False
         Dim Sql As String
 
         Sql = IIf(tipo = 1, " DELETE conPlanCuentas ", "DELETE conPlanIFRS ")
         Sql += " WHERE Naturaleza = " & _naturaleza.ToString
         Sql += " AND Clase = " & _clase.ToString
 
-        resultado = _bd.EjecutarSQL(Sql, False, True)
-
-        Return resultado
+        Return _bd.EjecutarSQL(Sql, False, True)
     End Function
     Public Function Eliminar_Subclase(ByVal tipo As Integer) As Boolean
-        Dim resultado As Boolean = False
         Dim Sql As String
 
         Sql = IIf(tipo = 1, " DELETE conPlanCuentas ", "DELETE conPlanIFRS ")
@@ -582,9 +566,7 @@ Public Class ClsPlandeCuentas
         Sql += " AND Clase = " & _clase.ToString
         Sql += " AND SubClase = " & _subclase.ToString
 
-        resultado = _bd.EjecutarSQL(Sql, False, True)
-
-        Return resultado
+        Return _bd.EjecutarSQL(Sql, False, True)
     End Function
 
 

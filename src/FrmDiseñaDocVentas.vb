@@ -68,7 +68,6 @@ Public Class FrmDiseñaDocVentas
 
     Private Sub GlobalEvents_LoadingReportInDesigner(sender As Object, e As Stimulsoft.Report.Design.StiLoadingObjectEventArgs)
 
-        Dim report As New Stimulsoft.Report.StiReport
         ' Marking the event processed stops the designer from running its own open dialog after
         ' this one.
         e.Processed = True
@@ -125,11 +124,7 @@ Public Class FrmDiseñaDocVentas
             designerControl1.Report.Save(mystream)
 
 
-            Dim myByte(mystream.Length - 1) As Byte
-            myByte = mystream.ToArray
-
-            Dim myByte2(mystream.Length - 1) As Byte
-            myByte2 = mystream.ToArray
+            Dim myByte As Byte() = mystream.ToArray
 
             Dim Sql As String = ""
 
@@ -145,7 +140,7 @@ Public Class FrmDiseñaDocVentas
 
                 Dim cmd = New SqlCommand(Sql, MyConnection)
                 cmd.Parameters.Add(New SqlClient.SqlParameter("@id", iddiseño))
-                cmd.Parameters.Add(New SqlClient.SqlParameter("@FileData", myByte2))
+                cmd.Parameters.Add(New SqlClient.SqlParameter("@FileData", myByte))
                 cmd.Parameters.Add(New SqlClient.SqlParameter("@nombre_archivo", Me.nombrearchivo))
                 MyConnection.Open()
                 iddiseño = cmd.ExecuteScalar()
@@ -158,7 +153,7 @@ Public Class FrmDiseñaDocVentas
 
                 Dim cmd = New SqlCommand(Sql, MyConnection)
                 cmd.Parameters.Add(New SqlClient.SqlParameter("@id", iddiseño))
-                cmd.Parameters.Add(New SqlClient.SqlParameter("@FileData", myByte2))
+                cmd.Parameters.Add(New SqlClient.SqlParameter("@FileData", myByte))
 
                 MyConnection.Open()
                 cmd.ExecuteNonQuery()
@@ -185,10 +180,7 @@ Public Class FrmDiseñaDocVentas
 
 
     Sub cargar_reporte()
-        Dim report As New Stimulsoft.Report.StiReport
-
-
-        report = Obtener_Reporte()
+        Dim report As Stimulsoft.Report.StiReport = Obtener_Reporte()
         If cerrar Then
             Me.Close()
         ElseIf IsNothing(report) Then
@@ -208,7 +200,7 @@ Public Class FrmDiseñaDocVentas
 
         ElseIf IsNothing(report) = False Then
             report.PreviewMode = Stimulsoft.Report.StiPreviewMode.StandardAndDotMatrix
-            Dim dataSet As DataSet = New DataSet()
+            Dim dataSet As DataSet
 
             unencabezado.coddoc = documentos.coddoc
             unencabezado.numinv = 0
@@ -325,8 +317,7 @@ Public Class FrmDiseñaDocVentas
     Private Sub ButtonItem16_Click(sender As System.Object, e As System.EventArgs)
         Dim mysave As New SaveFileDialog()
 
-        Dim myrta As DialogResult
-        myrta = mysave.ShowDialog
+        mysave.ShowDialog()
         If mysave.FileName <> "" Then
             designerControl1.Report.Save(mysave.FileName)
         End If

@@ -384,15 +384,13 @@ Module MdlVariables
     Public Function Pregunta_Msgbox(ByVal mensaje As String, Optional ByVal titulo As String = "Confirmación") As Integer
         ' The default button is Cancel. The DialogResult is returned as its Integer value (Yes =
         ' 6, No = 7, Cancel = 2).
-        Dim res As DialogResult = MessageBoxEx.Show(mensaje, titulo, MessageBoxButtons.YesNoCancel, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button3)
-        Return res
+        Return MessageBoxEx.Show(mensaje, titulo, MessageBoxButtons.YesNoCancel, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button3)
 
     End Function
 
     Public Function PreguntaSimple_Msgbox(Optional ByVal mensaje As String = " ¿ Está Seguro ? ", Optional ByVal titulo As String = "Confirmación") As Integer
         ' The default button is No, so pressing Enter does not confirm.
-        Dim res As DialogResult = MessageBoxEx.Show(mensaje, titulo, MessageBoxButtons.YesNo, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button2)
-        Return res
+        Return MessageBoxEx.Show(mensaje, titulo, MessageBoxButtons.YesNo, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button2)
 
     End Function
 
@@ -434,7 +432,6 @@ Module MdlVariables
         Dim objetoPing As New System.Net.NetworkInformation.Ping
         Dim objetoRespuesta As System.Net.NetworkInformation.PingReply
         Dim objDireccionCorrecta As System.Net.IPAddress
-        Dim intnumPing As Integer = 1
 
         objDireccionCorrecta = Net.IPAddress.Parse(direccion)
         objetoRespuesta = objetoPing.Send(objDireccionCorrecta)

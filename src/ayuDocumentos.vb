@@ -143,13 +143,10 @@ Public Class ayuDocumentos
         FILTRAR()
     End Sub
     Private Sub dgvAyuda_KeyPress(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles dgvAyuda.KeyPress
-        Dim dr As DataGridViewRow = dgvAyuda.CurrentRow
-        Dim cc As Integer
         ' With no current cell (a search that found nothing), typing searches the last column again.
-        cc = If(dgvAyuda.CurrentCell Is Nothing, Val(colum), dgvAyuda.CurrentCell.ColumnIndex)
         ' Remembers the column the user typed in, so FILTRAR knows which field the search text
         ' applies to. Only the first three grid columns (number, RUT, name) open the search box.
-        colum = cc
+        colum = If(dgvAyuda.CurrentCell Is Nothing, Val(colum), dgvAyuda.CurrentCell.ColumnIndex)
         Select Case colum
             Case Is < 0
             Case Is > 2

@@ -22,7 +22,7 @@ Public Class ayuPlandeCuenta
         ParametrosCon = New ClsParametrosCon(StrCon)
         ParametrosCon.Leer()
 
-        Dim parametros(3) As String
+        Dim parametros() As String
         ' Tag must hold a string array: period, tipo and, when tipo is nonzero, item and unit
         ' flags, in that order.
         parametros = Me.Tag
@@ -110,10 +110,10 @@ Public Class ayuPlandeCuenta
         Dim dt3 As DataTable = ds.Tables(3)
         AdvTree1.CellEdit = False
 
-        Dim tempnode As New DevComponents.AdvTree.Node
-        Dim tempnode1 As New DevComponents.AdvTree.Node
-        Dim tempnode2 As New DevComponents.AdvTree.Node
-        Dim newnode As New DevComponents.AdvTree.Node
+        Dim tempnode As DevComponents.AdvTree.Node
+        Dim tempnode1 As DevComponents.AdvTree.Node
+        Dim tempnode2 As DevComponents.AdvTree.Node
+        Dim newnode As DevComponents.AdvTree.Node
 
         ' Each level rescans the whole child table and matches rows on their key columns, so rows
         ' with no matching parent never appear.
@@ -316,10 +316,7 @@ Public Class ayuPlandeCuenta
         clase = clase.PadLeft(lclas, "0")
         subclase = subclase.PadLeft(lsub, "0")
 
-        Dim codi As String
-        codi = nat & "-" & clase & "-" & subclase & "-" & cuenta.PadLeft(lcue, "0")
-
-        Return codi
+        Return nat & "-" & clase & "-" & subclase & "-" & cuenta.PadLeft(lcue, "0")
 
     End Function
 
@@ -371,10 +368,8 @@ Public Class ayuPlandeCuenta
         If e.KeyCode = Keys.Enter Then
             ' Enter returns a code only for a posting account; on folders it does nothing.
             If Not IsNothing(AdvTree1.SelectedNode) AndAlso AdvTree1.SelectedNode.Level = 4 Then
-                Dim node As New DevComponents.AdvTree.Node
                 If Not IsNothing(AdvTree1.SelectedNode) Then
-                    node = AdvTree1.SelectedNode
-                    retornoString = node.Text.Replace("-", "")
+                    retornoString = AdvTree1.SelectedNode.Text.Replace("-", "")
                     Me.Close()
                 Else
                     Exit Sub
